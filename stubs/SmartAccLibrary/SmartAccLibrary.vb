@@ -134,7 +134,7 @@ Namespace SmartAccLibrary.SmartAcc
             Dim text As String = Regex.Replace(aSQL, "IF\s+not\s+exists\s*\([^\r\n]*sysobjects[^\r\n]*\)\s*BEGIN\s+CREATE\s+TABLE\s(.*)\bEND\s*$",
                                                "CREATE TABLE IF NOT EXISTS $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             text = Regex.Replace(text, "\[dbo\]\.", "", RegexOptions.IgnoreCase)
-            text = Regex.Replace(text, "\bN'", "'")
+            text = Regex.Replace(text, "\bN('(?:[^']|'')*')", "$1")
             text = Regex.Replace(text, "\bGetDate\(\)", "datetime('now', 'localtime')", RegexOptions.IgnoreCase)
             text = Regex.Replace(text, "\s+CLUSTERED\b", "", RegexOptions.IgnoreCase)
             text = Regex.Replace(text, "\s+ON\s+\[PRIMARY\]", "", RegexOptions.IgnoreCase)
