@@ -21,11 +21,11 @@ Public Class SmartLib
             Dim asm As System.Reflection.Assembly
             Dim fChildForm As XtraForm
 
-            asm = System.Reflection.Assembly.GetExecutingAssembly()
+            asm = System.Reflection.Assembly.GetCallingAssembly()
 
-            ' Lookup ignores case and searches only the executing assembly, so the name must
-            ' include the namespace; an unknown name yields Nothing and the next line throws the
-            ' NullReferenceException caught below.
+            ' Lookup ignores case and searches only the calling program's assembly, so the name
+            ' must include the namespace; an unknown name yields Nothing and the next line throws
+            ' the NullReferenceException caught below.
             fChildForm = asm.CreateInstance(strFormName, True)
 
             fChildForm.MdiParent = fParentForm
@@ -96,7 +96,7 @@ Public Class SmartLib
             Dim asm As System.Reflection.Assembly
             Dim fChildForm As XtraForm
 
-            asm = System.Reflection.Assembly.GetExecutingAssembly()
+            asm = System.Reflection.Assembly.GetCallingAssembly()
 
             ' The dialog has no owner and blocks until it is closed.
             fChildForm = asm.CreateInstance(strFormName, True)
