@@ -65,7 +65,10 @@ Public Class StandInServer
                         Sessions.Remove(message.ClientID)
                     End SyncLock
                 Case "SmartMultiDBLoginService.GetConnectionString"
-                    response.WriteAnsiString("Result", Connection(message.ReadUtf8String("aConnectionName")).Attribute("ConnectionString").Value)
+                    Dim name = message.ReadUtf8String("aConnectionName")
+                    Dim found = Connection(name)
+                    If found Is Nothing Then Throw New KeyNotFoundException("Unknown connection " & name)
+                    response.WriteAnsiString("Result", found.Attribute("ConnectionString").Value)
                 Case Else
                     Throw New InvalidOperationException("Unknown service or method " & request)
             End Select
@@ -82,15 +85,13 @@ Public Class StandInServer
     End Sub
 
     Private Function Connection(aName As String) As XElement
-        Dim found = FData.Elements("Connection").FirstOrDefault(Function(c) c.Attribute("Name").Value = aName)
-        If found Is Nothing Then Throw New KeyNotFoundException("Unknown connection " & aName)
-        Return found
+        Return FData.Elements("Connection").FirstOrDefault(Function(c) c.Attribute("Name").Value = aName)
     End Function
 
     ''' <summary>The user info of a new session, or Nothing for an unknown user or database or a wrong password.</summary>
     Private Function Login(aClientID As Guid, aUserID As String, aPassword As String, aConnectionName As String) As UserInfo
         Dim user = FData.Elements("User").FirstOrDefault(Function(u) u.Attribute("UserID").Value = aUserID)
-        If user Is Nothing OrElse Not FData.Elements("Connection").Any(Function(c) c.Attribute("Name").Value = aConnectionName) OrElse
+        If user Is Nothing OrElse Connection(aConnectionName) Is Nothing OrElse
            FSecurity.Encrypt(user.Attribute("Password").Value.ToLower) <> aPassword Then Return Nothing
         SyncLock Sessions
             Sessions(aClientID) = aUserID
