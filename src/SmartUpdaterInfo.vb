@@ -87,11 +87,11 @@ Public Class SmartUpdaterInfo
         Next
     End Sub
     Public Shared Sub OpenSmartUpdater()
-        ' Ends any running updater first, so the one started next receives this program's command.
-        KillSmartUpdater()
         Try
+            ' Ends any running updater first, so the one started next receives this program's command.
+            KillSmartUpdater()
             ' Always starts SmartUpdaterPath, never DEBUG_SmartUpdaterPath. Any exception from the
-            ' start reaches the message box below.
+            ' kill or the start reaches the message box below.
             Process.Start(SmartUpdaterPath, Instance.getProgramCommand())
 
         Catch ex As Exception
@@ -133,9 +133,9 @@ Public Class SmartUpdaterInfo
             DBSQLString.AppendLine("END")
 
             Dim mSmartCommand As New SmartCommand(DBSQLString.ToString)
-            ' Errors reported into m are not shown here; only thrown exceptions reach the message
-            ' box.
+            ' Errors reported into m are thrown, so they reach the message box as well.
             mSmartCommand.ExecuteNonQueryCommand(m)
+            If m.Count > 0 Then Throw New Exception(m.Text)
 
         Catch ex As Exception
             MessageBox.Show(String.Format("Failed to execute CreateSmartUpdaterTableToDB.{0}{0}{1}", vbCrLf, ex), "Error on CreateSmartUpdaterTableToDB", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -154,6 +154,7 @@ Public Class SmartUpdaterInfo
             ' most 4 times (counts 0 to 3).
             sc = New SmartCommand("Select ProductName, ProductVersion, ProductBuild, ScriptSeq, ScriptFileName From AcSmartUpdater Where IsScriptRun = 'N' and ScriptRunCount <=3 ORDER BY ScriptSeq")
             dt = sc.ExecuteDataTable(err)
+            If err.Count > 0 Then Throw New Exception(err.Text)
             For Each dr As DataRow In dt.Rows
                 ' The script file is looked up beside the executable. When it is missing, the row
                 ' is left untouched, so it stays pending and its count does not grow.
@@ -166,13 +167,17 @@ Public Class SmartUpdaterInfo
                     Dim bat_query As String() = r.Split(File.ReadAllText(PathOfFolder))
                     Dim msg As New SmartAccErrMsgList
                     For Each sql As String In bat_query
+                        ' A script that begins or ends with GO leaves an empty batch, which is skipped.
+                        If sql.Trim = String.Empty Then Continue For
                         ' The same command object is reused, and each batch replaces its SQL.
                         sc.SQL = sql
                         Try
                             sc.ExecuteNonQueryCommand(msg)
                         Catch ex As Exception
-                            ' A thrown exception skips the remaining batches of this script.
+                            ' A thrown exception skips the remaining batches of this script and is
+                            ' recorded in msg, so the script counts as failed.
                             bErr = True
+                            msg.Add(ex.Message)
                             Exit For
                         End Try
                     Next
@@ -180,18 +185,20 @@ Public Class SmartUpdaterInfo
                     ' 'N' and stores msg.Text in ErrorLog, which is nvarchar(4000).
                     If msg.Count = 0 Then
                         ' Marking the row 'Y' removes it from every later selection.
-                        sc.SQL = "UPDATE AcSmartUpdater SET IsScriptRun = @IsScriptRun#s, ScriptRunCount = ScriptRunCount + 1, IsScriptRunHasError = @IsScriptRunHasError#s, ScriptRunDate=GetDate() WHERE ProductName = @ProductName#s AND ProductBuild = @ProductBuild#s AND ScriptSeq = @ScriptSeq#s "
+                        sc.SQL = "UPDATE AcSmartUpdater SET IsScriptRun = @IsScriptRun#s, ScriptRunCount = ScriptRunCount + 1, IsScriptRunHasError = @IsScriptRunHasError#s, ScriptRunDate=GetDate() WHERE ProductName = @ProductName#s AND ProductVersion = @ProductVersion#s AND ProductBuild = @ProductBuild#s AND ScriptSeq = @ScriptSeq#s "
                         sc.SetParameter("IsScriptRun", "Y")
                         sc.SetParameter("IsScriptRunHasError", "N")
                         sc.SetParameter("ProductName", dr("ProductName").ToString)
+                        sc.SetParameter("ProductVersion", dr("ProductVersion").ToString)
                         sc.SetParameter("ProductBuild", dr("ProductBuild").ToString)
                         sc.SetParameter("ScriptSeq", dr("ScriptSeq").ToString)
                         sc.ExecuteNonQueryCommand(msg)
                     Else
-                        sc.SQL = "UPDATE AcSmartUpdater SET ScriptRunCount = ScriptRunCount + 1, IsScriptRunHasError = @IsScriptRunHasError#s, ErrorLog = @ErrorLog#s, ScriptRunDate=GetDate() WHERE ProductName = @ProductName#s AND ProductBuild = @ProductBuild#s AND ScriptSeq = @ScriptSeq#s "
+                        sc.SQL = "UPDATE AcSmartUpdater SET ScriptRunCount = ScriptRunCount + 1, IsScriptRunHasError = @IsScriptRunHasError#s, ErrorLog = @ErrorLog#s, ScriptRunDate=GetDate() WHERE ProductName = @ProductName#s AND ProductVersion = @ProductVersion#s AND ProductBuild = @ProductBuild#s AND ScriptSeq = @ScriptSeq#s "
                         sc.SetParameter("IsScriptRunHasError", "Y")
                         sc.SetParameter("ErrorLog", msg.Text)
                         sc.SetParameter("ProductName", dr("ProductName").ToString)
+                        sc.SetParameter("ProductVersion", dr("ProductVersion").ToString)
                         sc.SetParameter("ProductBuild", dr("ProductBuild").ToString)
                         sc.SetParameter("ScriptSeq", dr("ScriptSeq").ToString)
                         sc.ExecuteNonQueryCommand(msg)

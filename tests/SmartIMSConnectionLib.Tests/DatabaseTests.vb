@@ -52,6 +52,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub SmartSQLInstanceMovesToTheNewestDatabaseOfTheLocationsCompany()
+        Assert.Contains("no such table", Assert.ThrowsAny(Of Exception)(Sub() SmartIMSSocket.Instance().InitSmartSQLInstance("KL")).Message)
         Execute("CREATE TABLE AcLocation (AcLocationID nvarchar(20), AcCompanyID nvarchar(20))",
                 "CREATE TABLE AcClientSocketSQL (AcCompanyID nvarchar(20), LocalConnectionString nvarchar(200), EditDate datetime)",
                 "INSERT INTO AcLocation VALUES ('KL', 'C1'), ('PG', 'C2')",
@@ -80,22 +81,24 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub UpdateScriptsRunOnceRecordErrorsAndSkipMissingOrExhaustedOnes()
-        File.WriteAllText(Path.Combine(FFolder, "ok.sql"), "CREATE TABLE T1 (A int)" & vbCrLf & "go" & vbCrLf & "INSERT INTO T1 VALUES (1)" & vbCrLf)
+        File.WriteAllText(Path.Combine(FFolder, "ok.sql"), "CREATE TABLE T1 (A int)" & vbCrLf & "go" & vbCrLf & "INSERT INTO T1 VALUES (1)" & vbCrLf & "GO")
         File.WriteAllText(Path.Combine(FFolder, "bad.sql"), "INSERT INTO NoSuchTable VALUES (1)")
         File.WriteAllText(Path.Combine(FFolder, "tired.sql"), "CREATE TABLE T4 (A int)")
         SmartUpdaterInfo.CreateSmartUpdaterTableToDB()
         Execute("INSERT INTO AcSmartUpdater (ProductName, ProductVersion, ProductBuild, ScriptSeq, ScriptFileName, ScriptRunCount) VALUES " &
-                "('P', '1', '1', 1, 'ok.sql', 0), ('P', '1', '1', 2, 'bad.sql', 0), ('P', '1', '1', 3, 'missing.sql', 0), ('P', '1', '1', 4, 'tired.sql', 4)")
+                "('P', '1', '1', 1, 'ok.sql', 0), ('P', '1', '1', 2, 'bad.sql', 0), ('P', '1', '1', 3, 'missing.sql', 0), ('P', '1', '1', 4, 'tired.sql', 4), ('P', '2', '1', 1, 'missing.sql', 0), ('P', '2', '1', 2, 'missing.sql', 0)")
         SmartUpdaterInfo.Instance().ProgramPath = Path.Combine(FFolder, "App.exe")
 
         SmartUpdaterInfo.RunUpdateScript()
 
-        Dim rows = Query("SELECT IsScriptRun, ScriptRunCount, IsScriptRunHasError, ScriptRunDate IS NOT NULL, ErrorLog FROM AcSmartUpdater ORDER BY ScriptSeq").Rows
+        Dim rows = Query("SELECT IsScriptRun, ScriptRunCount, IsScriptRunHasError, ScriptRunDate IS NOT NULL, ErrorLog FROM AcSmartUpdater ORDER BY ProductVersion, ScriptSeq").Rows
         Assert.Equal({"Y", "1", "N", "1", ""}, rows(0).ItemArray.Select(Function(v) v.ToString))
         Assert.Equal({"N", "1", "Y", "1"}, rows(1).ItemArray.Take(4).Select(Function(v) v.ToString))
         Assert.Contains("NoSuchTable", rows(1)("ErrorLog").ToString)
         Assert.Equal({"N", "0", "N", "0", ""}, rows(2).ItemArray.Select(Function(v) v.ToString))
         Assert.Equal({"N", "4", "N", "0", ""}, rows(3).ItemArray.Select(Function(v) v.ToString))
+        Assert.Equal({"N", "0", "N", "0", ""}, rows(4).ItemArray.Select(Function(v) v.ToString))
+        Assert.Equal({"N", "0", "N", "0", ""}, rows(5).ItemArray.Select(Function(v) v.ToString))
         Assert.Equal("1", Query("SELECT A FROM T1").Rows(0)(0).ToString)
         Assert.Empty(Query("SELECT name FROM sqlite_master WHERE name = 'T4'").Rows)
     End Sub

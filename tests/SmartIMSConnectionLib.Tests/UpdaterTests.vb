@@ -25,7 +25,7 @@ Public Class UpdaterTests
 
         SmartUpdaterInfo.OpenSmartUpdater()
         SmartUpdaterInfo.OpenSmartUpdater()
-        SpinWait.SpinUntil(Function() File.Exists(commandFile), 10000)
+        SpinWait.SpinUntil(Function() File.Exists(commandFile) AndAlso New FileInfo(commandFile).Length > 0, 10000)
         Assert.Equal(SmartUpdaterInfo.Instance().getProgramCommand(), File.ReadAllText(commandFile))
         Assert.Single(Process.GetProcessesByName("SmartUpdater"))
 
