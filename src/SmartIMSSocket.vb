@@ -69,13 +69,13 @@ Public Class SmartIMSSocket
     End Sub
     Public Sub InitSmartSQLInstance(strAcLocationID As String)
         Dim err As New SmartAccErrMsgList
-        Dim strConnectionStr As DataTable
+        Dim dtConnectionString As DataTable
         ' Takes the newest connection string, by EditDate, for the company that owns the location.
         ' A failed query throws with its error; when no row matches, Rows(0) throws.
         Dim sc As New SmartCommand("Select Top 1 LocalConnectionString From AcClientSocketSQL Where AcCompanyID=(Select Top 1 AcCompanyID From AcLocation Where AcLocationID=@AcLocationID#s) Order By EditDate Desc")
         sc.SetParameter("AcLocationID", strAcLocationID)
-        strConnectionStr = sc.ExecuteDataTable(err)
+        dtConnectionString = sc.ExecuteDataTable(err)
         If err.Count > 0 Then Throw New Exception(err.Text)
-        Call SmartSQLClient.ReInitInstance(strConnectionStr.Rows(0)(0).ToString)
+        Call SmartSQLClient.ReInitInstance(dtConnectionString.Rows(0)(0).ToString)
     End Sub
 End Class

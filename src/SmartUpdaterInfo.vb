@@ -158,13 +158,13 @@ Public Class SmartUpdaterInfo
             For Each dr As DataRow In dt.Rows
                 ' The script file is looked up beside the executable. When it is missing, the row
                 ' is left untouched, so it stays pending and its count does not grow.
-                Dim PathOfFolder As String = Path.GetDirectoryName(Instance.ProgramPath) & "\" & dr("ScriptFileName").ToString
-                If File.Exists(PathOfFolder) Then
+                Dim PathOfScriptFile As String = Path.GetDirectoryName(Instance.ProgramPath) & "\" & dr("ScriptFileName").ToString
+                If File.Exists(PathOfScriptFile) Then
                     ' Splits the text at each line beginning with GO, in any case, because
                     ' Multiline makes ^ match at every line start. For example, "A" GO "B" gives
                     ' two batches, "A" and "B".
                     Dim r As New Regex("^GO", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
-                    Dim bat_query As String() = r.Split(File.ReadAllText(PathOfFolder))
+                    Dim bat_query As String() = r.Split(File.ReadAllText(PathOfScriptFile))
                     Dim msg As New SmartAccErrMsgList
                     For Each sql As String In bat_query
                         ' A script that begins or ends with GO leaves an empty batch, which is skipped.
