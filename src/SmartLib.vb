@@ -209,22 +209,14 @@ Public Class SmartLib
 
     Public Shared Function SmartMaxDate() As Date
 
-        Dim dteMaxDate As Date
-
         ' Date literals are month/day/year.
-        dteMaxDate = #1/1/3000#
-
-        Return dteMaxDate
+        Return #1/1/3000#
 
     End Function
 
     Public Shared Function SmartMinDate() As Date
 
-        Dim dteMaxDate As Date
-
-        dteMaxDate = #1/1/1899#
-
-        Return dteMaxDate
+        Return #1/1/1899#
 
     End Function
 

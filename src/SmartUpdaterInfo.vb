@@ -78,10 +78,7 @@ Public Class SmartUpdaterInfo
     ''' Kills every process named SmartUpdater and waits for each one to exit before returning.
     ''' </summary>
     Public Shared Sub KillSmartUpdater()
-        Dim pArr As Process() = Process.GetProcessesByName("SmartUpdater")
-        Dim p As New Process
-
-        For Each p In pArr
+        For Each p As Process In Process.GetProcessesByName("SmartUpdater")
             p.Kill()
             p.WaitForExit()
         Next
@@ -147,7 +144,6 @@ Public Class SmartUpdaterInfo
         Dim err As New SmartAccErrMsgList
         Dim dt As DataTable
         Dim sc As SmartCommand
-        Dim bErr As Boolean
         Try
             ' Selects scripts not yet marked 'Y' whose ScriptRunCount is at most 3, run in
             ' ScriptSeq order. Each attempt adds 1 to the count, so a failing script is tried at
@@ -176,7 +172,6 @@ Public Class SmartUpdaterInfo
                         Catch ex As Exception
                             ' A thrown exception skips the remaining batches of this script and is
                             ' recorded in msg, so the script counts as failed.
-                            bErr = True
                             msg.Add(ex.Message)
                             Exit For
                         End Try
